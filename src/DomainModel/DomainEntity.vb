@@ -24,6 +24,8 @@ Namespace DomainModel
         Protected Sub New()
         End Sub
 
+        Public MustOverride ReadOnly Property UniqueID As Object Implements IPersistent(Of T).UniqueID
+
 
         Public Function IsTransient() As Boolean
             Dim typ As Type = UniqueID.GetType
