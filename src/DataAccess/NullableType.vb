@@ -280,7 +280,7 @@ Namespace DataAccess
         Public Overloads Shared Function NothingOrTimeSpan(ByVal inObj As Object) As TimeSpan?
             Dim t As TimeSpan
             If (Not DBNull.Value.Equals(inObj)) Then
-                If TimeSpan.TryParse(CStr(inObj), t) Then
+                If TimeSpan.TryParse(Convert.ToString(inObj), t) Then
                     Return (t)
                 Else
                     Return (Nothing)
