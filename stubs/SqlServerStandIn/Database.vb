@@ -48,7 +48,8 @@ Public Class Database
     Private Shared Function ReadResultSet(reader As SqliteDataReader) As ResultSet
         Dim result As New ResultSet
         Dim count = reader.FieldCount
-        ' A column without a declared type is typed by its first value that is not NULL.
+        ' A column without a declared type is typed by its first value that is not NULL; past the last
+        ' row a column gives its declared type, or BLOB.
         Dim typeNames(count - 1) As String
         While reader.Read()
             Dim row(count - 1) As Object
@@ -61,7 +62,7 @@ Public Class Database
         For column = 0 To count - 1
             Dim i = column
             Dim values = result.Rows.Select(Function(r) r(i)).Where(Function(v) v IsNot DBNull.Value).ToList()
-            Dim type = ColumnType(If(typeNames(i), ""), values)
+            Dim type = ColumnType(If(typeNames(i), reader.GetDataTypeName(i)), values)
             result.Names.Add(reader.GetName(i))
             result.Types.Add(type)
             For Each row In result.Rows
@@ -83,7 +84,7 @@ Public Class Database
         If name = "BIT" Then Return SqlDbType.Bit
         If name.Contains("DEC") OrElse name.Contains("NUMERIC") Then Return SqlDbType.Decimal
         If name.Contains("DATE") Then Return SqlDbType.DateTime
-        ' Only NULLs, as in SELECT NULL, which SQL Server types as int.
+        ' BLOB: no declared type and only NULLs, as in SELECT NULL, which SQL Server types as int.
         Return SqlDbType.Int
     End Function
 
