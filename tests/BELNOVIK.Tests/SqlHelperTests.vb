@@ -34,10 +34,14 @@ Public Class SqlHelperTests
     End Sub
 
     <Fact>
-    Public Sub BadSqlThrowsAndClosesThePassedConnection()
+    Public Sub BadSqlThrowsAndClosesThePassedConnectionUnlessLeftOpen()
         Dim conn As New SqlConnection(connectionString)
         Assert.Throws(Of SqlException)(Function() SqlHelper.GetReader(conn, "SELECT * FROM NoSuchTable", New SqlParameter() {}))
         Assert.Equal(ConnectionState.Closed, conn.State)
+
+        Assert.Throws(Of SqlException)(Function() SqlHelper.GetReader(conn, "SELECT * FROM NoSuchTable", New SqlParameter() {}, True))
+        Assert.Equal(ConnectionState.Open, conn.State)
+        conn.Close()
     End Sub
 
     <Fact>
