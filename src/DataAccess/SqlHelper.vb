@@ -230,11 +230,13 @@ Namespace DataAccess
             ' Fill does not close a connection that was already open when it started, so the
             ' explicit close below is needed. Each result set becomes one table, named Table,
             ' Table1, and so on.
-            da.Fill(ds)
-
-            If leaveConnOpen = False Then
-                connObj.Close()
-            End If
+            Try
+                da.Fill(ds)
+            Finally
+                If leaveConnOpen = False Then
+                    connObj.Close()
+                End If
+            End Try
 
             Return ds
 
@@ -329,12 +331,14 @@ Namespace DataAccess
             End If
 
             cmdObj.Connection = connObj
-            ReturnValue = cmdObj.ExecuteScalar()
-
-            ' With leaveConnOpen True the connection stays open and the caller must close it.
-            If leaveConnOpen = False Then
-                connObj.Close()
-            End If
+            Try
+                ReturnValue = cmdObj.ExecuteScalar()
+            Finally
+                ' With leaveConnOpen True the connection stays open and the caller must close it.
+                If leaveConnOpen = False Then
+                    connObj.Close()
+                End If
+            End Try
 
             Return ReturnValue
 
@@ -426,11 +430,13 @@ Namespace DataAccess
             End If
 
             cmdObj.Connection = connObj
-            result = cmdObj.ExecuteNonQuery()
-
-            If leaveConnOpen = False Then
-                connObj.Close()
-            End If
+            Try
+                result = cmdObj.ExecuteNonQuery()
+            Finally
+                If leaveConnOpen = False Then
+                    connObj.Close()
+                End If
+            End Try
 
             Return result
 

@@ -42,6 +42,13 @@ Public Class SqlHelperTests
         Assert.Throws(Of SqlException)(Function() SqlHelper.GetReader(conn, "SELECT * FROM NoSuchTable", New SqlParameter() {}, True))
         Assert.Equal(ConnectionState.Open, conn.State)
         conn.Close()
+
+        Assert.Throws(Of SqlException)(Function() SqlHelper.GetDataSet(conn, "SELECT * FROM NoSuchTable", New SqlParameter() {}))
+        Assert.Equal(ConnectionState.Closed, conn.State)
+        Assert.Throws(Of SqlException)(Function() SqlHelper.ExecuteScalar(conn, "SELECT * FROM NoSuchTable", New SqlParameter() {}))
+        Assert.Equal(ConnectionState.Closed, conn.State)
+        Assert.Throws(Of SqlException)(Function() SqlHelper.ExecuteNonQuery(conn, "DELETE FROM NoSuchTable", New SqlParameter() {}))
+        Assert.Equal(ConnectionState.Closed, conn.State)
     End Sub
 
     <Fact>
