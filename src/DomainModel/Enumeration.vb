@@ -20,7 +20,7 @@ Namespace DomainModel
         Private ReadOnly m_displayName As String
 
         ''' <summary>
-        ''' Value returns the Integer as a String, so Equals and CompareTo compare the string forms.
+        ''' Value returns the Integer as a String, so Equals compares the string forms.
         ''' </summary>
         Public ReadOnly Property Value() As String
             Get
@@ -86,7 +86,7 @@ Namespace DomainModel
 
 
         Public Function CompareTo(obj As Object) As Integer Implements IComparable.CompareTo
-            Return Me.Value.CompareTo(TryCast(obj, Enumeration).Value)
+            Return Me.m_value.CompareTo(TryCast(obj, Enumeration).m_value)
         End Function
 
         ''' <summary>

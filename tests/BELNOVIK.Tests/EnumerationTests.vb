@@ -50,6 +50,7 @@ Public Class EnumerationTests
         Assert.False(Colour.Red.Equals("1"))
         Assert.Equal(0, Colour.Red.CompareTo(New Colour(1, "Red")))
         Assert.True(Colour.Red.CompareTo(Colour.Green) < 0)
+        Assert.True(New Colour(9, "Nine").CompareTo(New Colour(10, "Ten")) < 0)
         Assert.Equal(4, Enumeration.AbsoluteDifference(Colour.Blue, Colour.Green))
         Assert.Equal(4, Enumeration.AbsoluteDifference(Colour.Green, Colour.Blue))
         Assert.Equal("Green", Colour.Green.ToString())
