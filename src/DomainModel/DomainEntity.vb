@@ -77,7 +77,7 @@ Namespace DomainModel
             ' Transient entities hash by reference and saved ones by ID, so the hash changes once
             ' an ID is assigned; don't keep such an entity in a hash-based collection across that
             ' change.
-            If Not (Not IsTransient) Then
+            If IsTransient() Then
                 Return MyBase.GetHashCode()
             Else
                 Return Me.UniqueID.GetHashCode() Xor 31
