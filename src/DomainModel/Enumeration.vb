@@ -44,7 +44,7 @@ Namespace DomainModel
             Dim otherValue As Enumeration = TryCast(obj, Enumeration)
 
             ' Same runtime type and same value are both required.
-            If TypeOf otherValue Is Enumeration Then
+            If otherValue IsNot Nothing Then
                 Dim typeMatches As Boolean = Me.[GetType]().Equals(obj.[GetType]())
                 Dim valueMatches As Boolean = Me.Value.Equals(otherValue.Value)
 
