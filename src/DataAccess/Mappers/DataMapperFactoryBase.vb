@@ -7,7 +7,6 @@ Namespace DataAccess.Mappers
         ''' mapper returned.
         ''' </summary>
         Public Function GetMapper(ByVal objectType As System.Type) As IDataMapper Implements IDataMapperFactory.GetMapper
-            Dim objectName As String = objectType.Name
             Dim mapper As IDataMapper
 
             'Can add specific mappers for specific types here
